@@ -426,7 +426,7 @@ Public Class Focuser
     Public ReadOnly Property MaxIncrement() As Integer Implements IFocuserV2.MaxIncrement
         Get
             Me.CheckConnected("MaxIncrement")
-            Return Convert.ToInt32(My.Settings.FocuserMax)
+            Return Convert.ToInt32(My.Settings.MaxIncrement)
         End Get
     End Property
 
