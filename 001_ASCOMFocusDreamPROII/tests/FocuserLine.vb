@@ -12,9 +12,9 @@ Public Class FocuserLine
     Private ReadOnly proc As Process
 
     Public Sub New(Optional ByVal sensor As Boolean = True)
-        Dim root As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim root As String = Path.GetDirectoryName(GetType(FocuserLine).Assembly.Location)
         Do Until Directory.Exists(Path.Combine(root, "stubs"))
-            root = Path.GetDirectoryName(root.TrimEnd("/"c))
+            root = Path.GetDirectoryName(root)
         Loop
         proc = Process.Start(New ProcessStartInfo("setsid", "bash stubs/serial/line.sh focuser " & If(sensor, tempFile, "--no-sensor")) With {.UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = root})
         Port = proc.StandardOutput.ReadLine().Substring(5)

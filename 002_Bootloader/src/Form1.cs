@@ -615,6 +615,43 @@ namespace Bootloader
                 Mensaje("Primero Conecte a Puerto: " + Puerto);
             }
         }
+
+        /// <summary>
+        /// Sends the first nlineas lines of the hex file, as counted by BtnOpen_Click, one record at
+        /// a time: the ':' is skipped and each pair of hex digits goes out as one byte. Pause gives
+        /// the PIC time to write its flash before the next record.
+        /// </summary>
+        private void BtnSend_Click(object sender, EventArgs e)
+        {
+            if (!PortPic.IsOpen)
+            {
+                Mensaje("Primero Conecte a Puerto: " + Puerto);
+                return;
+            }
+            try
+            {
+                BarPic.Value = 0;
+                using (FileHex = new StreamReader(FileText.Text))
+                {
+                    string linea;
+                    for (int n = 0; n < nlineas && (linea = FileHex.ReadLine()) != null; n++)
+                    {
+                        for (int i = 1; i + 1 < linea.Length; i += 2)
+                        {
+                            Send_Byte(atoi_b16((sbyte)linea[i], (sbyte)linea[i + 1]));
+                        }
+                        Pause(20);
+                        BarPic.PerformStep();
+                    }
+                }
+                Sounds(3);
+                Mensaje("Hex Enviado");
+            }
+            catch (Exception ex)
+            {
+                Mensaje("Hex no puede ser leido:" + ex.Message);
+            }
+        }
     }
 }
 
