@@ -144,36 +144,43 @@ namespace AVRBootLoaderNamespace
 
         private void Program(string file)
         {
-            int start;
-            byte[] image = ReadHex(file, out start);
             BytesWritten = 0;
-            for (int done = 0; done < image.Length; done += Buffersize)
+            Blocks(file, 'W', (address, image, offset, n) =>
             {
-                CheckAbort();
-                int n = Math.Min(Buffersize, image.Length - done);
-                Request('W', start + done, n);
-                port.Write(image, done, n);
-                Expect(string.Format("Fehler beim Schreiben an Adresse 0x{0:X}", start + done));
+                port.Write(image, offset, n);
+                Expect(string.Format("Fehler beim Schreiben an Adresse 0x{0:X}", address));
                 BytesWritten += n;
-                OnProgress(100 * (done + n) / image.Length);
-            }
+            });
         }
 
         private void Verify(string file)
+        {
+            Blocks(file, 'R', (address, image, offset, n) =>
+            {
+                byte[] flash = Read(n);
+                for (int i = 0; i < n; i++)
+                {
+                    if (flash[i] != image[offset + i])
+                        throw new InvalidDataException(string.Format("Unterschied an Adresse 0x{0:X}", address + i));
+                }
+            });
+        }
+
+        /// <summary>
+        /// Walks the file's image in blocks of Buffersize: sends the command with the block's
+        /// address and length, lets block finish it, and reports the progress.
+        /// </summary>
+        private void Blocks(string file, char command, Action<int, byte[], int, int> block)
         {
             int start;
             byte[] image = ReadHex(file, out start);
             for (int done = 0; done < image.Length; done += Buffersize)
             {
                 CheckAbort();
-                int n = Math.Min(Buffersize, image.Length - done);
-                Request('R', start + done, n);
-                byte[] flash = Read(n);
-                for (int i = 0; i < n; i++)
-                {
-                    if (flash[i] != image[done + i])
-                        throw new InvalidDataException(string.Format("Unterschied an Adresse 0x{0:X}", start + done + i));
-                }
+                int n = Math.Min(Buffersize, image.Length - done), address = start + done;
+                byte[] request = { (byte)command, (byte)(address >> 24), (byte)(address >> 16), (byte)(address >> 8), (byte)address, (byte)(n >> 8), (byte)n };
+                port.Write(request, 0, request.Length);
+                block(address, image, done, n);
                 OnProgress(100 * (done + n) / image.Length);
             }
         }
@@ -183,12 +190,6 @@ namespace AVRBootLoaderNamespace
             ProgressChangedEventHandler handler = ProgressChanged;
             if (handler != null)
                 handler(percent);
-        }
-
-        private void Request(char command, int address, int length)
-        {
-            byte[] request = { (byte)command, (byte)(address >> 24), (byte)(address >> 16), (byte)(address >> 8), (byte)address, (byte)(length >> 8), (byte)length };
-            port.Write(request, 0, request.Length);
         }
 
         /// <summary>Reads the answer 'K'; any other answer fails with the message.</summary>

@@ -35,11 +35,11 @@ namespace Bootloader.Tests
 
         public string Saw(string start)
         {
-            for (int i = 0; i < 60; i++, Thread.Sleep(50))
+            string seen = null;
+            for (int i = 0; i < 60 && seen == null; i++, Thread.Sleep(50))
                 lock (log)
-                    if (log.Any(l => l.StartsWith(start)))
-                        return log.First(l => l.StartsWith(start));
-            return null;
+                    seen = log.FirstOrDefault(l => l.StartsWith(start));
+            return seen;
         }
 
         public void Dispose()
