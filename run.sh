@@ -6,8 +6,9 @@
 #   bash run.sh firmware    Firmware Upload Programm (frmBootloader) with the AVR stand-in
 set -eu
 cd "$(dirname "$0")"
-# Without a screen, everything runs on one Xvfb display.
-[ -n "${DISPLAY:-}" ] || exec xvfb-run -a bash "$0" "$@"
+# Without a screen, everything runs on one Xvfb display, which stays up between programs
+# (a reset after one program ends can refuse the next).
+[ -n "${DISPLAY:-}" ] || exec xvfb-run -a -s "-screen 0 1280x1024x24 -noreset" bash "$0" "$@"
 root=$PWD
 xunit=${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 
