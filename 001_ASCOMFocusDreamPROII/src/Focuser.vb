@@ -174,7 +174,14 @@ Public Class Focuser
             End If
 
             If value Then
-                Connect()
+                ' A connect that fails after the port opened closes it again, so Connected
+                ' stays false.
+                Try
+                    Connect()
+                Catch
+                    Me.ComPort.Close()
+                    Throw
+                End Try
             Else
                 Disconnect()
             End If
@@ -304,12 +311,16 @@ Public Class Focuser
 
     Private Sub Disconnect()
         ' The device is told to stop before the port closes, because closing the port makes
-        ' every later command fail. The reply is ignored.
-        Dim resp = CommandString("B:")
-        Me.tempCompTimer.Enabled = False
+        ' every later command fail. The reply is ignored; the port closes even when the device
+        ' does not answer.
         Try
-            Me.ComPort.Close()
-        Catch ex As System.InvalidOperationException
+            Dim resp = CommandString("B:")
+        Finally
+            Me.tempCompTimer.Enabled = False
+            Try
+                Me.ComPort.Close()
+            Catch ex As System.InvalidOperationException
+            End Try
         End Try
     End Sub
 
@@ -354,6 +365,7 @@ Public Class Focuser
                 Me.compLastTemp = currentTemp
             End If
         Catch ex As NotConnectedException When ex.Message = "Temperature sensor disconnected"
+            Me.sensorConnected = False
             Me.tempCompTimer.Enabled = False
         End Try
     End Sub
@@ -398,7 +410,7 @@ Public Class Focuser
         End Get
     End Property
 
-    Public Sub Dispose()
+    Public Sub Dispose() Implements IFocuserV2.Dispose
     End Sub
 
     Public Sub Halt() Implements IFocuserV2.Halt
@@ -495,7 +507,8 @@ Public Class Focuser
                 Me.compStartPos = -1
             End If
 
-            Me.tempCompTimer.Enabled = value
+            ' Without a temperature sensor compensation stays off.
+            Me.tempCompTimer.Enabled = value AndAlso Me.sensorConnected
         End Set
     End Property
 

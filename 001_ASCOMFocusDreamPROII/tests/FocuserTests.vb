@@ -61,6 +61,18 @@ Public Class FocuserTests
             F.Link = False
             Assert.True(line.Saw("B:"))
             Assert.False(F.Connected)
+            ' A device that stops answering fails the disconnect and the next connect; both close the port.
+            F.Connected = True
+            Process.Start("pkill", "-STOP -f focuser.py").WaitForExit()
+            Try
+                Assert.Throws(Of DriverException)(Sub() F.Connected = False)
+                Assert.False(F.Connected)
+                Assert.Throws(Of DriverException)(Sub() F.Connected = True)
+                Assert.False(F.Connected)
+            Finally
+                Process.Start("pkill", "-CONT -f focuser.py").WaitForExit()
+            End Try
+            DirectCast(F, DeviceInterface.IFocuserV2).Dispose()
         End Using
         My.Settings.CommPort = "/dev/ttyUSB-none"
         Assert.Throws(Of NotConnectedException)(Sub() Connected())

@@ -302,8 +302,8 @@ namespace Bootloader
 
         private void Agregar_Ports()
         {
-            // Stays null if GetPortNames throws, and the loop below then has nothing to enumerate.
-            string[] puertos = null;
+            // Stays empty if GetPortNames throws, and the loop below then has nothing to enumerate.
+            string[] puertos = new string[0];
             try
             {
                 puertos = SerialPort.GetPortNames();
@@ -414,6 +414,10 @@ namespace Bootloader
             {
                 Mensaje(ex.Message);
             }
+            catch (UnauthorizedAccessException ex)
+            {
+                Mensaje(ex.Message);
+            }
         }
 
         private void BtnOpen_Click(object sender, EventArgs e)
@@ -422,10 +426,12 @@ namespace Bootloader
             // earlier choice that is the placeholder text.
             if (openHex.ShowDialog() == DialogResult.OK)
             {
-                // OpenFile returns a stream that is not kept or closed here; the count below
-                // reopens the file by path.
-                if (openHex.OpenFile() != null)
+                // The stream from OpenFile is closed at once; the count below reopens the file by
+                // path.
+                Stream abierto = openHex.OpenFile();
+                if (abierto != null)
                 {
+                    abierto.Dispose();
                     FileText.Text = openHex.FileName;
                     Sounds(2);
                 }
@@ -459,7 +465,7 @@ namespace Bootloader
                 Mensaje("Hex no puede ser leido:" + ex.Message);
             }
             // Runs even after a read error, leaving the maximum at whatever count was reached.
-            BarPic.Maximum = nlineas;
+            BarPic.Maximum = Math.Max(nlineas, 0);
         }
 
         private void timer1_Tick(object sender, EventArgs e)
@@ -501,41 +507,45 @@ namespace Bootloader
         }
 
         /// <summary>
-        /// Runs on a serial port worker thread, yet it shows balloons, plays sounds and sets
-        /// BackColor, all of which touch the UI.
+        /// Runs on a serial port worker thread, so the balloons, sound and BackColor that answer the
+        /// byte are handed to the UI thread.
         /// </summary>
         private void PortPic_DataReceived(object sender, SerialDataReceivedEventArgs e)
         {
             // ReadChar reads one character per event; further bytes wait for the next event.
             sbyte dato = (sbyte)PortPic.ReadChar();
-            switch (dato)
+            this.BeginInvoke((MethodInvoker)delegate
             {
-                case 56:
-                    Mensaje("Pic18f2550 Conectado");
-                    DevicePIC = "18f";
-                    break;
-                case 62:
-                    Mensaje("Pic16f887 Conectado");
-                    DevicePIC = "16f";
-                    break;
-            }
-            // Every byte other than 75, including 56 and 62, marks the connection as answered and
-            // recolours the strip.
-            if (dato == 75)
-            {
-                Mensaje("PIC OK");
-            }
-            else
-            {
-                Conect = true;
-                Draw(Color.Yellow);
-                Sounds(1);
-                this.BackColor = Color.Peru;
-            }
+                switch (dato)
+                {
+                    case 56:
+                        Mensaje("Pic18f2550 Conectado");
+                        DevicePIC = "18f";
+                        break;
+                    case 62:
+                        Mensaje("Pic16f887 Conectado");
+                        DevicePIC = "16f";
+                        break;
+                }
+                // Every byte other than 75, including 56 and 62, marks the connection as answered and
+                // recolours the strip.
+                if (dato == 75)
+                {
+                    Mensaje("PIC OK");
+                }
+                else
+                {
+                    Conect = true;
+                    Draw(Color.Yellow);
+                    Sounds(1);
+                    this.BackColor = Color.Peru;
+                }
+            });
         }
 
         /// <summary>
-        /// 1 and any unlisted value play the system chime; Play loads and plays asynchronously.
+        /// 1 and any unlisted value play the system chime. Load reads the file here, so a missing
+        /// sound is reported and not thrown on the player's thread; Play then plays asynchronously.
         /// </summary>
         private void Sounds(byte tipo)
         {
@@ -554,7 +564,15 @@ namespace Bootloader
                     Sonido.SoundLocation = "C:/Windows/Media/chimes.wav";
                     break;
             }
-            Sonido.Play();
+            try
+            {
+                Sonido.Load();
+                Sonido.Play();
+            }
+            catch (Exception ex)
+            {
+                Mensaje(ex.Message);
+            }
         }
 
         private void MSJ_Click(object sender, EventArgs e)
@@ -591,14 +609,15 @@ namespace Bootloader
         }
 
         /// <summary>
-        /// Paints straight onto the form, so the strip is lost on the next repaint; the brush and
-        /// graphics are not disposed here.
+        /// Paints straight onto the form, so the strip is lost on the next repaint.
         /// </summary>
         private void Draw(Color ColorElipse)
         {
-            SolidBrush brocha = new SolidBrush(ColorElipse);
-            Graphics grafico = this.CreateGraphics();
-            grafico.FillRectangle(brocha, 115, 80, 121, 10);
+            using (SolidBrush brocha = new SolidBrush(ColorElipse))
+            using (Graphics grafico = this.CreateGraphics())
+            {
+                grafico.FillRectangle(brocha, 115, 80, 121, 10);
+            }
         }
 
         private void BtnVerificar_Click(object sender, EventArgs e)

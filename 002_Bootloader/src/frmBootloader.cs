@@ -594,15 +594,18 @@ namespace Bootloader
             {
 				Thread.Sleep(100);
 
-				//Infos holen
-				if(this.MyAVRBootloader.BootloaderRevision != 0 && txtbootversion.Text.Length<1)
+				//Infos holen (the boxes belong to the UI thread)
+				this.Invoke((MethodInvoker)delegate
 				{
-					txtbootversion.Text = this.MyAVRBootloader.BootloaderRevision.ToString("X");
-					txtboottarget.Text = this.MyAVRBootloader.DeviceID.ToString("X");
-					txtboottarget.Text = txtboottarget.Text +" - ["+this.MyAVRBootloader.AvrGetDeviceNameFromID("",this.MyAVRBootloader.DeviceID)+"]";
-					txtbootinfo.Text = "Flash: " + this.MyAVRBootloader.FlashSize.ToString();
-					txtbootinfo.Text = txtbootinfo.Text + " - Buffer: " + this.MyAVRBootloader.Buffersize.ToString();
-				}
+					if(this.MyAVRBootloader.BootloaderRevision != 0 && txtbootversion.Text.Length<1)
+					{
+						txtbootversion.Text = this.MyAVRBootloader.BootloaderRevision.ToString("X");
+						txtboottarget.Text = this.MyAVRBootloader.DeviceID.ToString("X");
+						txtboottarget.Text = txtboottarget.Text +" - ["+this.MyAVRBootloader.AvrGetDeviceNameFromID("",this.MyAVRBootloader.DeviceID)+"]";
+						txtbootinfo.Text = "Flash: " + this.MyAVRBootloader.FlashSize.ToString();
+						txtbootinfo.Text = txtbootinfo.Text + " - Buffer: " + this.MyAVRBootloader.Buffersize.ToString();
+					}
+				});
 			}
 
 			if (MyAVRBootloader.Aborted)

@@ -117,6 +117,40 @@ namespace Bootloader.Tests
         }
 
         [Fact]
+        public void UploadFromTheFormShowsTheBootloaderInfo()
+        {
+            string hex = HexFile(Data);
+            bool check = Control.CheckForIllegalCrossThreadCalls;
+            using (Line line = new Line("avr geheim"))
+            using (frmBootloader form = new frmBootloader())
+            {
+                form.Show();
+                Get<TextBox>(form, "txtPass").Text = "geheim";
+                Get<TextBox>(form, "txtDateiname").Text = hex;
+                Get<ComboBox>(form, "selComport").SelectedItem = line.Port;
+                Control.CheckForIllegalCrossThreadCalls = true;
+                try
+                {
+                    CloseNextDialog(() => Click(form, "cmdOK_Click"));
+                    DateTime end = DateTime.Now.AddSeconds(20);
+                    Form done = CloseNextDialog(() =>
+                    {
+                        while (!Get<Button>(form, "cmdOK").Visible && DateTime.Now < end)
+                            Application.DoEvents();
+                    });
+                    Assert.NotNull(done);
+                }
+                finally
+                {
+                    Control.CheckForIllegalCrossThreadCalls = check;
+                }
+                Assert.Equal(new[] { "12", "1E950F - [ATmega328P]", "Flash: 32768 - Buffer: 128", "Laden 100%", "Prüfen 100%" },
+                    new[] { "txtbootversion", "txtboottarget", "txtbootinfo", "lblProgrammieren", "lblUeberpruefen" }.Select(c => Get<Control>(form, c).Text));
+            }
+            File.Delete(hex);
+        }
+
+        [Fact]
         public void WrongPasswordEndsTheConnectWithAnError()
         {
             using (Line line = new Line("avr geheim"))

@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.IO.Ports;
 using System.Linq;
+using System.Threading.Tasks;
 using System.Windows.Forms;
 using Xunit;
 using static Bootloader.Tests.Line;
@@ -30,26 +31,6 @@ namespace Bootloader.Tests
             form.Dispose();
             line.Dispose();
             File.Delete(file);
-        }
-
-        /// <summary>Closes the next modal window that opens and returns it.</summary>
-        private static Form CloseNextDialog(Action open)
-        {
-            Form dialog = null;
-            Timer timer = new Timer { Interval = 200 };
-            timer.Tick += (s, e) =>
-            {
-                dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal);
-                if (dialog != null)
-                {
-                    timer.Stop();
-                    dialog.Close();
-                }
-            };
-            timer.Start();
-            open();
-            timer.Dispose();
-            return dialog;
         }
 
         private void Connect()
@@ -87,7 +68,18 @@ namespace Bootloader.Tests
         public void ConnectOpensAndClosesThePort()
         {
             Get<ComboBox>(form, "CbBaudios").SelectedItem = "9600";
-            Connect();
+            // Where the sound files are missing the port opens all the same.
+            string here = Environment.CurrentDirectory;
+            Environment.CurrentDirectory = Path.GetTempPath();
+            try
+            {
+                Connect();
+                System.Threading.Thread.Sleep(500);
+            }
+            finally
+            {
+                Environment.CurrentDirectory = here;
+            }
             SerialPort port = Get<SerialPort>(form, "PortPic");
             Assert.True(port.IsOpen);
             Assert.Equal(new object[] { line.Port, 9600, "Desconectar" }, new object[] { port.PortName, port.BaudRate, Get<Button>(form, "BtnConect").Text });
@@ -114,8 +106,20 @@ namespace Bootloader.Tests
             Assert.Equal(0, Get<ProgressBar>(form, "BarPic").Value);
             while (Get<SerialPort>(form, "PortPic").BytesToRead == 0)
                 Application.DoEvents();
-            Call(form, "PortPic_DataReceived", null, null);
+            // The reply is handled on a worker thread, as SerialPort raises DataReceived.
+            bool check = Control.CheckForIllegalCrossThreadCalls;
+            Control.CheckForIllegalCrossThreadCalls = true;
+            try
+            {
+                Task.Run(() => Call(form, "PortPic_DataReceived", null, null)).Wait();
+            }
+            finally
+            {
+                Control.CheckForIllegalCrossThreadCalls = check;
+            }
+            Application.DoEvents();
             Assert.Equal("16f", form.DevicePIC);
+            Assert.Equal(System.Drawing.Color.Peru, form.BackColor);
         }
 
         [Fact]

@@ -5,6 +5,7 @@ using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Threading;
+using System.Windows.Forms;
 
 namespace Bootloader.Tests
 {
@@ -46,6 +47,26 @@ namespace Bootloader.Tests
         {
             Process.Start("kill", "-TERM -- -" + process.Id).WaitForExit();
             process.WaitForExit();
+        }
+
+        /// <summary>Closes the next modal window that opens and returns it.</summary>
+        public static Form CloseNextDialog(Action open)
+        {
+            Form dialog = null;
+            System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer { Interval = 200 };
+            timer.Tick += (s, e) =>
+            {
+                dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal);
+                if (dialog != null)
+                {
+                    timer.Stop();
+                    dialog.Close();
+                }
+            };
+            timer.Start();
+            open();
+            timer.Dispose();
+            return dialog;
         }
 
         /// <summary>Reads or sets a private field, or calls a private method, as the form's own code does.</summary>

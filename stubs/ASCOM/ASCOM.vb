@@ -70,6 +70,7 @@ Namespace ASCOM.DeviceInterface
         Property TempComp() As Boolean
         ReadOnly Property TempCompAvailable() As Boolean
         ReadOnly Property Temperature() As Double
+        Sub Dispose()
     End Interface
 
 End Namespace
