@@ -202,9 +202,7 @@ Public Class Focuser
 
     Public ReadOnly Property Description() As String Implements IFocuserV2.Description
         Get
-            ' this pattern seems to be needed to allow a public property to return a private field
-            Dim d As String = driverDescription
-            Return d
+            Return driverDescription
         End Get
     End Property
 
@@ -255,13 +253,7 @@ Public Class Focuser
         Dim s1000 As Int32 = CType((stepsPerSecond Mod 10000) / 1000, Int32)
         Dim s100 As Int32 = CType((stepsPerSecond Mod 1000) / 100, Int32)
         Dim s10 As Int32 = CType((stepsPerSecond Mod 100) / 10, Int32)
-        Dim s1 As Int32 = CType(stepsPerSecond Mod 10, Int32)
-
-        s10000 = AscW(Chr(s10000))
-        s1000 = AscW(Chr(s1000))
-        s100 = AscW(Chr(s100))
-        s10 = AscW(Chr(s10))
-        s1 = AscW(Chr(s1))
+        Dim s1 As Int32 = stepsPerSecond Mod 10
 
         ' The device must answer "FD" to the handshake before any parameter is written.
         Dim resp As String = CommandString("#")
@@ -314,7 +306,7 @@ Public Class Focuser
         ' every later command fail. The reply is ignored; the port closes even when the device
         ' does not answer.
         Try
-            Dim resp = CommandString("B:")
+            CommandString("B:")
         Finally
             Me.tempCompTimer.Enabled = False
             Try
@@ -375,7 +367,7 @@ Public Class Focuser
     ''' exceed FocuserMax by up to the Backslash setting.
     ''' </summary>
     Private Sub MoveInternal(ByVal Position As Integer)
-        Position = Position + BackslashCompensation(Position)
+        Position = Position + BacklashCompensation(Position)
         Dim ret As String = CommandString("M:" + Position.ToString)
         If ret <> "M" Then
             Throw New DriverException("Wrong device answer: expected M, got " + ret)
@@ -388,7 +380,7 @@ Public Class Focuser
     ''' to the current position gives direction 0 and also counts. Example: Backslash 20, last
     ''' move outward, now at 1000 and moving to 900, so 920 is sent.
     ''' </summary>
-    Private Function BackslashCompensation(ByVal newPos As Integer) As Integer
+    Private Function BacklashCompensation(ByVal newPos As Integer) As Integer
         Dim offset As Integer = 0
 
         If My.Settings.Backslash > 0 Then
@@ -467,9 +459,7 @@ Public Class Focuser
 
     Public ReadOnly Property Name() As String Implements IFocuserV2.Name
         Get
-            ' this pattern seems to be needed to allow a public property to return a private field
-            Dim d As String = driverDescription
-            Return d
+            Return driverDescription
         End Get
     End Property
 
