@@ -1,4 +1,4 @@
-''' <summary>Focuser against the focuser stand-in, one test a job, then the rules they rest on.</summary>
+''' <summary>Focuser against the focuser stand-in: each feature, then the rules it rests on.</summary>
 Public Class FocuserTests
 
     Public Sub New()
