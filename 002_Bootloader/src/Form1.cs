@@ -321,9 +321,7 @@ namespace Bootloader
         private void Agregar_Baud()
         {
             string[] baudios = new string[] { "2400", "4800", "9600", "19200", "38400", "57600", "115200", "128000" };
-            // The bound 8 must match the array length; adding a rate without changing it leaves
-            // the new entry out.
-            for (sbyte i = 0; i < 8; i++)
+            for (int i = 0; i < baudios.Length; i++)
             {
                 CbBaudios.Items.Add(baudios[i]);
             }
