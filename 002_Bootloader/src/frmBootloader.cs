@@ -404,9 +404,9 @@ namespace Bootloader
 			MySerialPort.Handshake = Handshake.None;
 			#endregion
 			#region Comports
-			string[] myStrings = SerialPort.GetPortNames();
-			for (int i = 0; i < myStrings.Length; i++ )
-				selComport.Items.Add(myStrings[i]);
+			string[] portNames = SerialPort.GetPortNames();
+			for (int i = 0; i < portNames.Length; i++ )
+				selComport.Items.Add(portNames[i]);
 		
 			//Fehler abfangen wenn der Comport nicht mehr exisitert
 			try
@@ -762,9 +762,9 @@ namespace Bootloader
 			// order, not the port the user had picked, with the same fallback to the first entry
 			// as in frmBootloader_Load.
 			this.selComport.Items.Clear();
-			string[] myStrings = SerialPort.GetPortNames();
-			for (int i = 0; i < myStrings.Length; i++ )
-				selComport.Items.Add(myStrings[i]);
+			string[] portNames = SerialPort.GetPortNames();
+			for (int i = 0; i < portNames.Length; i++ )
+				selComport.Items.Add(portNames[i]);
 		
 
 			//Fehler abfangen wenn der Comport nicht mehr exisitert
